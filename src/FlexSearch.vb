@@ -21,6 +21,13 @@ Public Class FlexSearch
 
     Private folders_done As List(Of String)
 
+    Public Sub New(Locations As List(Of KeyValuePair(Of String, Integer)), exclude As List(Of String), filters As List(Of KeyValuePair(Of Match, Search_Locations)))
+        Me.Locations = Locations
+        Me.exclude = exclude
+        Me.filters = filters
+        folders_done = New List(Of String)
+    End Sub
+
     ''' <summary>
     ''' This only sets a flag. The search stops at the next folder it enters.
     ''' </summary>
@@ -44,7 +51,7 @@ Public Class FlexSearch
     Private Sub asyncSearch()
 
 
-        ' Filters run in ascending Search_Locations order, so Content filters are evaluated first.
+        ' Filters run in ascending Search_Locations order, so Content filters are evaluated last.
         filters.Sort(New KVPSort)
 
         files = New List(Of String)
@@ -117,9 +124,10 @@ Public Class FlexSearch
     End Function
 
     Private Function forbidden(folder As String) As Boolean
+        If folders_done.Contains(folder) Then Return True
         For Each f In exclude
             ' Exclusion is a case-insensitive substring test on the full path.
-            If folder.ToLower.Contains(f.ToLower) OrElse folders_done.Contains(folder) Then
+            If folder.ToLower.Contains(f.ToLower) Then
                 Return True
             End If
         Next
@@ -139,22 +147,22 @@ Public Class FlexSearch
                         ' Any extension containing "docx" goes through the Word reader.
                         If FileIO.FileSystem.GetFileInfo(file).Extension.ToLower.Contains("docx") Then
                             Dim item = DOCX.ReturnTextFromDocX(file)
-                            filtermatch = filters(ix).Key.d(item)
+                            filtermatch = filters(ix).Key.IsMatch(item)
                         Else
                             ' The whole file is read into memory. The ASCII decoding turns
                             ' non-ASCII bytes into '?'.
-                            filtermatch = filters(ix).Key.d(New System.Text.ASCIIEncoding().GetString(FileIO.FileSystem.ReadAllBytes(file)))
+                            filtermatch = filters(ix).Key.IsMatch(New System.Text.ASCIIEncoding().GetString(FileIO.FileSystem.ReadAllBytes(file)))
                         End If
                     Case Search_Locations.DateCreated
-                        filtermatch = filters(ix).Key.d(FileIO.FileSystem.GetFileInfo(file).CreationTime)
+                        filtermatch = filters(ix).Key.IsMatch(FileIO.FileSystem.GetFileInfo(file).CreationTime)
                     Case Search_Locations.DateModified
-                        filtermatch = filters(ix).Key.d(FileIO.FileSystem.GetFileInfo(file).LastWriteTime)
+                        filtermatch = filters(ix).Key.IsMatch(FileIO.FileSystem.GetFileInfo(file).LastWriteTime)
                     Case Search_Locations.LastAccessTime
-                        filtermatch = filters(ix).Key.d(FileIO.FileSystem.GetFileInfo(file).LastAccessTime)
+                        filtermatch = filters(ix).Key.IsMatch(FileIO.FileSystem.GetFileInfo(file).LastAccessTime)
                     Case Search_Locations.Filesize
-                        filtermatch = filters(ix).Key.d(FileLen(file))
+                        filtermatch = filters(ix).Key.IsMatch(FileLen(file))
                     Case Search_Locations.Title
-                        filtermatch = filters(ix).Key.d(FileIO.FileSystem.GetName(file))
+                        filtermatch = filters(ix).Key.IsMatch(FileIO.FileSystem.GetName(file))
                 End Select
             Catch ex As Exception
                 ' Any failure, such as a missing, locked or malformed file, counts as no match.

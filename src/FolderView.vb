@@ -109,8 +109,9 @@ Public Class FolderView
             End If
         Next
         ' All children checked gives True, some checked or any partial gives Nothing, and none
-        ' gives False.
-        If count = _children.Count Then
+        ' gives False. A node with no children keeps the state it was given.
+        If _children.Count = 0 Then
+        ElseIf count = _children.Count Then
             _checkState = True
         ElseIf count > 0 Then
             _checkState = Nothing

@@ -106,7 +106,7 @@ Public Class Licensing
         is_purchased = Mid(dat, 1, 40)
         dat = Mid(dat, 41)
         'check if we got some fishy data
-        If (Not SHA1(MD5(dat + Me.receipt.ToLower() + Me.receipt.ToLower()) + Me.receipt.ToLower() + AppIndent).ToLower().Equals(is_purchased.ToLower())) Then
+        If (Not SHA1(MD5(dat + Me.receipt.ToLower() + Me.receipt.ToLower()) + Me.receipt.ToLower() & AppIndent).ToLower().Equals(is_purchased.ToLower())) Then
             LicState = LicenseState.HASH_CHECHK_FAILED
             Return
         End If

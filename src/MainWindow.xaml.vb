@@ -26,6 +26,10 @@ Partial Public Class MainWindow
         AddHandler Loaded, AddressOf Window_Loaded
     End Sub
 
+    Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
+        License = New Licensing(AddressOf done_cb)
+    End Sub
+
     Private Sub cmdStartSearch_Click(sender As Object, e As RoutedEventArgs) Handles cmdStartSearch.Click
         ' The button doubles as the stop control, and its state is read from its caption, so the
         ' caption must contain "stop" exactly while a search runs.
@@ -67,11 +71,11 @@ Partial Public Class MainWindow
             ' matches, DateSelect stays 0.
             Select Case cmbDate.SelectedItem.GetHashCode
                 Case cbiLastAccessed.GetHashCode
-                    DateSelect = Search_Locations.Last_Accessed
+                    DateSelect = Search_Locations.LastAccessTime
                 Case cbiLastModified.GetHashCode
-                    DateSelect = Search_Locations.Date_Modified
+                    DateSelect = Search_Locations.DateModified
                 Case cbiCreated.GetHashCode
-                    DateSelect = Search_Locations.Date_Created
+                    DateSelect = Search_Locations.DateCreated
             End Select
             Dim DateCompare As Integer
             Select Case cmbDateCompare.SelectedItem.GetHashCode
@@ -146,7 +150,7 @@ Partial Public Class MainWindow
                         "*.RGB", "*.INT", "*.BW", "*.tga", "*.targa", "*.icb", "*.vda", "*.vst",
                         "*.pix", "*.tif", "*.tiff", "*.XBM", "*.XCF", "*.XPM"}
             Case cbiAscii.GetHashCode
-                Return {".txt", ".*rtf"}
+                Return {"*.txt", "*.rtf"}
             Case cbiAll.GetHashCode
                 Return {"*.*"}
             Case cbiExe.GetHashCode
