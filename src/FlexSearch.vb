@@ -36,8 +36,7 @@ Public Class FlexSearch
     End Sub
 
     ''' <summary>
-    ''' cb is invoked whenever a folder has matches, so it must be supplied even though it is
-    ''' optional.
+    ''' cb, when supplied, is invoked whenever a folder has matches.
     ''' </summary>
     Sub search(wildcards As String(), Optional ByRef cb As Action(Of List(Of String)) = Nothing, Optional ByRef done_callback As Action = Nothing, Optional ByRef sp As Action(Of String) = Nothing)
         Me.wildcards = wildcards
@@ -75,10 +74,8 @@ Public Class FlexSearch
         ' The folder is recorded before it is read, so forbidden skips it if it is reached again.
         folders_done.Add(dir)
 
-        ' After a stop, each pending call signals the end and asyncSearch signals it once more, so
-        ' done_callback can run several times.
+        ' After a stop, each pending call returns at once, and asyncSearch signals the end once.
         If done Then
-            signal_end()
             Exit Function
         End If
 
@@ -184,12 +181,11 @@ Public Class FlexSearch
             End If
         Next
 
-        If new_list.Count > 0 Then
+        If new_list.Count > 0 AndAlso Not IsNothing(cb) Then
             cb.Invoke(new_list)
-
-            file_list.Clear()
-            file_list.AddRange(new_list)
         End If
+        file_list.Clear()
+        file_list.AddRange(new_list)
 
     End Sub
 

@@ -14,7 +14,7 @@ Partial Public Class LocationSelect
         Dim newItem As SpecialItem = New SpecialItem
         newItem = New SpecialItem
         newItem.FullName = "Personal Folders"
-        newItem.paths.AddRange(New String() {Environment.GetFolderPath(Environment.SpecialFolder.Personal)})
+        newItem.paths.AddRange(New String() {Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)})
         dvItems.Add(newItem)
         newItem = New SpecialItem
         newItem.FullName = "My Documents"

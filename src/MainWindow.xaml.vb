@@ -34,10 +34,10 @@ Partial Public Class MainWindow
         ' The button doubles as the stop control, and its state is read from its caption, so the
         ' caption must contain "stop" exactly while a search runs.
         If cmdStartSearch.Content.ToString.ToLower.Contains("stop") Then
-            ' Setting done asks the running search to stop. The caption is reset here at once, and
-            ' dc resets it again when the done callback arrives.
+            ' Setting done asks the running search to stop. The caption keeps "stop" until dc resets
+            ' it when the done callback arrives, so no new search starts while this one still runs.
             FS.done = True
-            cmdStartSearch.Content = "Start Search"
+            cmdStartSearch.Content = "Stopping..."
         Else
             'prepare search locations
             filters.Clear()

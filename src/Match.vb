@@ -46,8 +46,7 @@ Public Class Match
                 Case MatchT.Lower
                     match = haystack < Me.n
                 Case MatchT.EqualTo
-                    match = Me.n.Equals(haystack)
-                    match = InStr(haystack, Me.n) = 0
+                    match = haystack = Me.n
             End Select
         Catch ex As Exception
             Return False
@@ -68,7 +67,7 @@ Public Class Match
             Case MatchT.ends_with
                 ' "report.txt" (10) ending in ".txt" (4) needs the needle at position 10 - 4 + 1 =
                 ' 7.
-                match = InStr(haystack.ToLower, CStr(Me.n).ToLower) = haystack.Length - CStr(Me.n).Length + 1
+                match = InStrRev(haystack.ToLower, CStr(Me.n).ToLower) = haystack.Length - CStr(Me.n).Length + 1
 
         End Select
         Return match

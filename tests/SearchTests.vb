@@ -34,15 +34,19 @@ Public Class SearchTests
 
     ' Builds the search as MainWindow.cmdStartSearch_Click does and collects what the result
     ' callback hands on until the done callback runs. stopAtStart presses Stop Search as the
-    ' first folder is entered.
-    Private Function Search(locations As KeyValuePair(Of String, Integer)(), filters As KeyValuePair(Of Match, Search_Locations)(), Optional stopAtStart As Boolean = False) As List(Of String)
+    ' first folder is entered. Without the result callback, the results are read from
+    ' FlexSearch.files once the search is done.
+    Private Function Search(locations As KeyValuePair(Of String, Integer)(), filters As KeyValuePair(Of Match, Search_Locations)(), Optional stopAtStart As Boolean = False, Optional withResultCallback As Boolean = True) As List(Of String)
         Dim found As New List(Of String)
         Dim finished As New ManualResetEvent(False)
         Dim fs As New FlexSearch(New List(Of KeyValuePair(Of String, Integer))(locations), New List(Of String), New List(Of KeyValuePair(Of Match, Search_Locations))(filters))
         Dim progress As Action(Of String) = Nothing
         If stopAtStart Then progress = Sub(message) fs.done = True
-        fs.search({"*.*"}, Sub(lst) found.AddRange(lst), Sub() finished.Set(), progress)
+        Dim results As Action(Of List(Of String)) = Nothing
+        If withResultCallback Then results = Sub(lst) found.AddRange(lst)
+        fs.search({"*.*"}, results, Sub() finished.Set(), progress)
         Assert.True(finished.WaitOne(20000))
+        If Not withResultCallback Then found.AddRange(fs.files)
         found.Sort()
         Return found
     End Function
@@ -51,9 +55,13 @@ Public Class SearchTests
     Public Sub FileNameWords_FindTheMatchingFilesOnly()
         Dim top = MakeFile("a_report.txt")
         Dim deep = MakeFile(Path.Combine("sub", "b_Report.doc"))
-        MakeFile(Path.Combine("sub", "other.txt"))
-        Dim found = Search({Location(root, -1)}, {Filter(New Match(DataTypeMatch.m_string, MatchT.Contains, "report", False), Search_Locations.Title)})
-        Assert.Equal({top, deep}, found)
+        Dim other = MakeFile(Path.Combine("sub", "other.txt"))
+        ' A folder where no file has the word, and "txt" twice in one name.
+        Dim listed = MakeFile(Path.Combine("notes", "txt_list.txt"))
+        Dim words = Filter(New Match(DataTypeMatch.m_string, MatchT.Contains, "report", False), Search_Locations.Title)
+        Assert.Equal({top, deep}, Search({Location(root, -1)}, {words}))
+        Assert.Equal({top, deep}, Search({Location(root, -1)}, {words}, withResultCallback:=False))
+        Assert.Equal({top, listed, other}, Search({Location(root, -1)}, {Filter(New Match(DataTypeMatch.m_string, MatchT.ends_with, "txt", False), Search_Locations.Title)}))
     End Sub
 
     <Fact>
@@ -74,13 +82,14 @@ Public Class SearchTests
     End Sub
 
     <Fact>
-    Public Sub Size_LargerAndSmallerThan_UseTheUnitAsAPowerOf1000()
+    Public Sub Size_LargerSmallerAndEqualTo_UseTheUnitAsAPowerOf1000()
         Dim small = MakeFile("small.bin", New String("x"c, 1500))
         Dim big = MakeFile("big.bin", New String("x"c, 2500))
         ' 2 KB, the unit's index being 1, as MainWindow computes it.
         Dim bytes As Double = Long.Parse("2") * Math.Pow(1000, 1)
         Assert.Equal({big}, Search({Location(root, -1)}, {Filter(New Match(DataTypeMatch.m_double, MatchT.Higher, bytes, False), Search_Locations.Filesize)}))
         Assert.Equal({small}, Search({Location(root, -1)}, {Filter(New Match(DataTypeMatch.m_double, MatchT.Lower, bytes, False), Search_Locations.Filesize)}))
+        Assert.Equal({small}, Search({Location(root, -1)}, {Filter(New Match(DataTypeMatch.m_double, MatchT.EqualTo, 1500.0, False), Search_Locations.Filesize)}))
     End Sub
 
     <Fact>
