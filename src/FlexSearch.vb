@@ -74,7 +74,7 @@ Public Class FlexSearch
         ' The folder is recorded before it is read, so forbidden skips it if it is reached again.
         folders_done.Add(dir)
 
-        ' After a stop, each pending call returns at once, and asyncSearch signals the end once.
+        ' A folder entered after a stop returns at once, and asyncSearch signals the end once.
         If done Then
             Exit Function
         End If
