@@ -38,10 +38,10 @@ Public Class FlexSearch
     ''' <summary>
     ''' cb, when supplied, is invoked whenever a folder has matches.
     ''' </summary>
-    Sub search(wildcards As String(), Optional ByRef cb As Action(Of List(Of String)) = Nothing, Optional ByRef done_callback As Action = Nothing, Optional ByRef sp As Action(Of String) = Nothing)
+    Sub search(wildcards As String(), Optional ByRef cb As Action(Of List(Of String)) = Nothing, Optional ByRef done_callback As Action = Nothing, Optional ByRef progress_cb As Action(Of String) = Nothing)
         Me.wildcards = wildcards
         Me.cb = cb
-        Me.progress_cb = sp
+        Me.progress_cb = progress_cb
         Me.done_callback = done_callback
         thr = New System.Threading.Thread(AddressOf Me.asyncSearch)
         thr.Start()
@@ -55,7 +55,7 @@ Public Class FlexSearch
 
         files = New List(Of String)
 
-        Dim i As Double = 0
+        Dim i As Integer = 0
         While Locations.Count > i
             If Not forbidden(Locations(i).Key) Then
                 dirIterate(Locations(i).Key, Locations(i).Value)
@@ -106,9 +106,9 @@ Public Class FlexSearch
 
             ' Subfolders are handled before this folder's own files, so deeper matches are
             ' reported first.
-            For Each da In folders
-                If Not forbidden(da) Then
-                    dirIterate(da, rec - 1)
+            For Each subfolder In folders
+                If Not forbidden(subfolder) Then
+                    dirIterate(subfolder, rec - 1)
                 End If
             Next
 
