@@ -4,20 +4,20 @@ Imports System.Runtime.CompilerServices
 ''' Tests one value against a needle, using the comparison kind for the given data type.
 ''' </summary>
 Public Class Match
-    Private t As DataTypeMatch
-    Private m As MatchT
-    Private n As Object
-    Private NotModify As Boolean
+    Private dataType As DataTypeMatch
+    Private criterion As MatchT
+    Private needle As Object
+    Private negate As Boolean
 
     Sub New(ByVal mType As DataTypeMatch, ByVal MatchCrit As MatchT, ByVal Needle As Object, Optional ByVal negation As Boolean = False)
-        Me.t = mType
-        Me.m = MatchCrit
-        Me.n = Needle
-        Me.NotModify = negation
+        Me.dataType = mType
+        Me.criterion = MatchCrit
+        Me.needle = Needle
+        Me.negate = negation
     End Sub
     Function IsMatch(ByVal haystack As Object) As Boolean
         Dim r As Boolean = False
-        Select Case Me.t
+        Select Case Me.dataType
             ' Integers are converted to Double, so m_integer and m_double compare alike.
             Case DataTypeMatch.m_double, DataTypeMatch.m_integer
                 r = Me.integerMatch(CDbl(haystack))
@@ -28,7 +28,7 @@ Public Class Match
         End Select
         ' Negation is applied last, so a comparison kind the type does not handle (False) becomes
         ' True.
-        If NotModify Then
+        If negate Then
             Return Not r
         Else
             Return r
@@ -38,15 +38,15 @@ Public Class Match
     Function integerMatch(ByRef haystack As Double)
         Dim match As Boolean = False
         Try
-            Select Case Me.m
+            Select Case Me.criterion
                 Case MatchT.Contains
-                    match = InStr(haystack, Me.n) > 0
+                    match = InStr(haystack, Me.needle) > 0
                 Case MatchT.Higher
-                    match = haystack > Me.n
+                    match = haystack > Me.needle
                 Case MatchT.Lower
-                    match = haystack < Me.n
+                    match = haystack < Me.needle
                 Case MatchT.EqualTo
-                    match = haystack = Me.n
+                    match = haystack = Me.needle
             End Select
         Catch ex As Exception
             Return False
@@ -56,18 +56,18 @@ Public Class Match
 
     Function StringMatch(ByRef haystack As String)
         Dim match As Boolean = False
-        Select Case Me.m
+        Select Case Me.criterion
             Case MatchT.Contains
                 ' Both sides are lowercased, so all string comparisons ignore case.
-                match = haystack.ToLower.IndexOf(CStr(Me.n).ToLower) > -1
+                match = haystack.ToLower.IndexOf(CStr(Me.needle).ToLower) > -1
             Case MatchT.EqualTo
-                match = haystack.ToLower.Equals(CStr(Me.n).ToLower)
+                match = haystack.ToLower.Equals(CStr(Me.needle).ToLower)
             Case MatchT.Begins_With
-                match = InStr(haystack.ToLower, CStr(Me.n).ToLower) = 1
+                match = InStr(haystack.ToLower, CStr(Me.needle).ToLower) = 1
             Case MatchT.ends_with
                 ' "report.txt" (10) ending in ".txt" (4) needs the needle at position 10 - 4 + 1 =
                 ' 7.
-                match = InStrRev(haystack.ToLower, CStr(Me.n).ToLower) = haystack.Length - CStr(Me.n).Length + 1
+                match = InStrRev(haystack.ToLower, CStr(Me.needle).ToLower) = haystack.Length - CStr(Me.needle).Length + 1
 
         End Select
         Return match
@@ -76,18 +76,18 @@ Public Class Match
 
     Function dateMatch(ByRef haystack As DateTime)
         Dim match As Boolean = False
-        Select Case Me.m
+        Select Case Me.criterion
             Case MatchT.Higher
-                match = haystack > CDate(Me.n)
+                match = haystack > CDate(Me.needle)
             Case MatchT.Lower
-                match = haystack < CDate(Me.n)
+                match = haystack < CDate(Me.needle)
             Case MatchT.EqualTo, MatchT.SameDay
                 ' Only the calendar date is compared; the time of day is ignored.
-                match = (haystack.Year = CDate(Me.n).Year) AndAlso (haystack.Month = CDate(Me.n).Month) AndAlso (haystack.Day = CDate(Me.n).Day)
+                match = (haystack.Year = CDate(Me.needle).Year) AndAlso (haystack.Month = CDate(Me.needle).Month) AndAlso (haystack.Day = CDate(Me.needle).Day)
             Case MatchT.SameMonth
-                match = (haystack.Year = CDate(Me.n).Year) AndAlso (haystack.Month = CDate(Me.n).Month)
+                match = (haystack.Year = CDate(Me.needle).Year) AndAlso (haystack.Month = CDate(Me.needle).Month)
             Case MatchT.SameYear
-                match = (haystack.Year = CDate(Me.n).Year)
+                match = (haystack.Year = CDate(Me.needle).Year)
 
         End Select
         Return match
@@ -97,7 +97,7 @@ Public Class Match
     Function attributesMatch(ByVal haystack As List(Of String))
         Dim match As Boolean = False
 
-        For Each x As Integer In CType(Me.n, List(Of Integer))
+        For Each x As Integer In CType(Me.needle, List(Of Integer))
             If haystack.Contains(x) Then
                 Return True
             End If
