@@ -61,9 +61,9 @@ Partial Public Class MainWindow
                     ' Units are decimal, and the index of cmbSizeUnit is the power of 1000. For
                     ' example, 5 with MB (index 2) gives 5 * 1000^2 = 5,000,000 bytes. Math.Pow
                     ' returns a Double, which matches m_double.
-                    filters.Add(New KeyValuePair(Of Match, Search_Locations)(New Match(DataTypeMatch.m_double, MatchT.Higher, Long.Parse(txtSize.Text) * Math.Pow(1000, cmbSizeUnit.SelectedIndex), False), Search_Locations.Filesize))
+                    filters.Add(New KeyValuePair(Of Match, Search_Locations)(New Match(DataTypeMatch.m_double, MatchT.Higher, sizeValue * Math.Pow(1000, cmbSizeUnit.SelectedIndex), False), Search_Locations.Filesize))
                 Else
-                    filters.Add(New KeyValuePair(Of Match, Search_Locations)(New Match(DataTypeMatch.m_double, MatchT.Lower, Long.Parse(txtSize.Text) * Math.Pow(1000, cmbSizeUnit.SelectedIndex), False), Search_Locations.Filesize))
+                    filters.Add(New KeyValuePair(Of Match, Search_Locations)(New Match(DataTypeMatch.m_double, MatchT.Lower, sizeValue * Math.Pow(1000, cmbSizeUnit.SelectedIndex), False), Search_Locations.Filesize))
                 End If
             End If
             Dim DateSelect As Integer
