@@ -34,8 +34,9 @@ Partial Public Class MainWindow
         ' The button doubles as the stop control, and its state is read from its caption, so the
         ' caption must contain "stop" exactly while a search runs.
         If cmdStartSearch.Content.ToString.ToLower.Contains("stop") Then
-            ' Setting done asks the running search to stop. The caption keeps "stop" until dc resets
-            ' it when the done callback arrives, so no new search starts while this one still runs.
+            ' Setting done asks the running search to stop. The caption keeps "stop" until doneInvoke
+            ' resets it when the done callback arrives, so no new search starts while this one still
+            ' runs.
             FS.done = True
             cmdStartSearch.Content = "Stopping..."
         Else
@@ -174,29 +175,29 @@ Partial Public Class MainWindow
         LocSelect.Owner = Me
         LocSelect.ShowDialog()
     End Sub
-    Private Sub changeGRPState(ByVal p1 As Boolean)
+    Private Sub changeGRPState(ByVal enabled As Boolean)
         ' Loop through all the children of the Grid.
         For i As Integer = 0 To VisualTreeHelper.GetChildrenCount(Me.grdSearchOptions) - 1
             Dim child As Visual = VisualTreeHelper.GetChild(Me.grdSearchOptions, i)
             ' Every child of grdSearchOptions must be a Control for this cast to succeed. A
             ' TextBlock or Panel added to that grid would make this throw.
-            CType(child, Control).IsEnabled = p1
+            CType(child, Control).IsEnabled = enabled
         Next
     End Sub
     Public Delegate Sub delegateDoneCB()
     Private Sub done_callback()
-        Me.Dispatcher.BeginInvoke(New delegateDoneCB(AddressOf dc))
+        Me.Dispatcher.BeginInvoke(New delegateDoneCB(AddressOf doneInvoke))
     End Sub
-    Private Sub dc()
+    Private Sub doneInvoke()
         cmdStartSearch.Content = "Start Search"
         lblProgress.Content = "done"
         changeGRPState(True)
     End Sub
     Public Delegate Sub delegatePGC(ByVal message As String)
     Private Sub progress_callback(message As String)
-        Me.Dispatcher.BeginInvoke(New delegatePGC(AddressOf pc), {message})
+        Me.Dispatcher.BeginInvoke(New delegatePGC(AddressOf progressInvoke), {message})
     End Sub
-    Private Sub pc(message As String)
+    Private Sub progressInvoke(message As String)
         lblProgress.Content = message
     End Sub
     Private Sub HandleCTMenu(sender As Object, e As System.Windows.Controls.ContextMenuEventArgs) Handles dgResults.ContextMenuOpening
@@ -302,11 +303,11 @@ Partial Public Class MainWindow
     Private Sub txtFilenameKW_GotFocus(sender As Object, e As RoutedEventArgs) Handles txtFilenameKW.GotFocus
         ' A Static local keeps its value across calls, so the placeholder text is cleared on the
         ' first focus only.
-        Static first_run As Boolean
-        If Not first_run Then
+        Static cleared As Boolean
+        If Not cleared Then
             Me.txtFilenameKW.Text = ""
         End If
-        first_run = True
+        cleared = True
     End Sub
 
     Private Sub txtFilenameKW_TextChanged(sender As Object, e As Controls.TextChangedEventArgs) Handles txtFilenameKW.TextChanged
@@ -319,11 +320,11 @@ Partial Public Class MainWindow
         End If
     End Sub
     Private Sub txtContentKW_GotFocus(sender As Object, e As RoutedEventArgs) Handles txtContentKW.GotFocus
-        Static first_run1 As Boolean
-        If Not first_run1 Then
+        Static cleared As Boolean
+        If Not cleared Then
             Me.txtContentKW.Text = ""
         End If
-        first_run1 = True
+        cleared = True
     End Sub
 
     Private Sub txtContentKW_TextChanged(sender As Object, e As Controls.TextChangedEventArgs) Handles txtContentKW.TextChanged
