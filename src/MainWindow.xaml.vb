@@ -241,13 +241,12 @@ Partial Public Class MainWindow
             lblVersion.Inlines.Clear()
             lblVersion.Text = "Version: " + License.Version
         Else
-            Dim hDup As Hyperlink = New Hyperlink
-            Dim updUri As Uri = New Uri("update", UriKind.Relative)
-            hDup.NavigateUri = updUri
-            hDup.AddHandler(Hyperlink.RequestNavigateEvent, New RoutedEventHandler(AddressOf handle_link_out))
+            Dim updateLink As Hyperlink = New Hyperlink
+            updateLink.NavigateUri = New Uri("update", UriKind.Relative)
+            updateLink.AddHandler(Hyperlink.RequestNavigateEvent, New RoutedEventHandler(AddressOf handle_link_out))
             lblVersion.Inlines.Clear()
-            lblVersion.Inlines.Add(hDup)
-            hDup.Inlines.Add("Version: " + License.Version + " [Click To Update]")
+            lblVersion.Inlines.Add(updateLink)
+            updateLink.Inlines.Add("Version: " + License.Version + " [Click To Update]")
         End If
     End Sub
     Private Sub MainWindow_Unloaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Unloaded
