@@ -11,7 +11,7 @@ Partial Public Class LocationSelect
     Private dvItems As New ObservableCollection(Of Object)
     Public SelectedFolders As New List(Of KeyValuePair(Of String, Integer))
     Private Sub Window_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs)
-        Dim newItem As SpecialItem = New SpecialItem
+        Dim newItem As SpecialItem
         newItem = New SpecialItem
         newItem.FullName = "Personal Folders"
         newItem.paths.AddRange(New String() {Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)})
