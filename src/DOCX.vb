@@ -67,7 +67,7 @@ Module DOCX
         ' With no resolver, external DTDs and entities are not fetched while the part loads.
         docXmlDoc.XmlResolver = Nothing
 
-        Dim httpPartStream As IO.Stream = Nothing
+        Dim partStream As IO.Stream = Nothing
 
 
         ' The package is opened read-only and closed at End Using. If the package has no
@@ -79,12 +79,12 @@ Module DOCX
 
             Try
                 ' Store the part as a stream.
-                httpPartStream = docPart.GetStream()
+                partStream = docPart.GetStream()
                 ' The XML load must start at the beginning of the part.
-                httpPartStream.Seek(0, SeekOrigin.Begin)
+                partStream.Seek(0, SeekOrigin.Begin)
 
                 ' Read the stream into the XmlDocument.
-                docXmlDoc.Load(httpPartStream)
+                docXmlDoc.Load(partStream)
             Catch
                 ' A part that cannot be read or parsed gives an empty string, not an
                 ' exception.
@@ -111,7 +111,7 @@ Module DOCX
             ' Close the active stream.
             Try
                 ' The part stream is closed before the package is disposed.
-                httpPartStream.Close()
+                partStream.Close()
             Catch
             End Try
         End Using
